@@ -282,8 +282,8 @@ Public Class Synchronizer
         Dim strSourceFilename As String
         Dim strDestFilename As String
 
-        strSourceFilename = strSourceFolder & "\" & strFilename
-        strDestFilename = strDestFolder & "\" & strFilename
+        strSourceFilename = strSourceFolder & Path.DirectorySeparatorChar & strFilename
+        strDestFilename = strDestFolder & Path.DirectorySeparatorChar & strFilename
 
         ' Cancel is checked once per file and once per folder, so a copy already in progress
         ' always finishes.
@@ -356,10 +356,10 @@ Public Class Synchronizer
                 For Each strFilename In Directory.GetFiles(strSourceFolder)
                     ' Keys are bare names, so source and destination entries line up by name
                     ' within this folder only. Exclusions are not consulted here.
-                    colSourceFiles.Add(TrimBackTo(strFilename, "\"), strFilename)
+                    colSourceFiles.Add(TrimBackTo(strFilename, Path.DirectorySeparatorChar), strFilename)
                 Next
                 For Each strFilename In Directory.GetFiles(strDestFolder)
-                    colDestFiles.Add(TrimBackTo(strFilename, "\"), strFilename)
+                    colDestFiles.Add(TrimBackTo(strFilename, Path.DirectorySeparatorChar), strFilename)
                 Next
 
                 ' Only destination entries whose names are absent from the source are deleted.
@@ -378,10 +378,10 @@ Public Class Synchronizer
                 colDestFolders = New SortedDictionary(Of String, String)
 
                 For Each strSubFolder In Directory.GetDirectories(strSourceFolder)
-                    colSourceFolders.Add(TrimBackTo(strSubFolder, "\"), strSubFolder)
+                    colSourceFolders.Add(TrimBackTo(strSubFolder, Path.DirectorySeparatorChar), strSubFolder)
                 Next
                 For Each strSubFolder In Directory.GetDirectories(strDestFolder)
-                    colDestFolders.Add(TrimBackTo(strSubFolder, "\"), strSubFolder)
+                    colDestFolders.Add(TrimBackTo(strSubFolder, Path.DirectorySeparatorChar), strSubFolder)
                 Next
 
                 For Each kvpFolders In colDestFolders
@@ -404,7 +404,7 @@ Public Class Synchronizer
                     ' This counts every non-excluded file examined, whether or not it ends up
                     ' copied.
                     intFileCount += 1
-                    strFilename = TrimBackTo(strFilename, "\")
+                    strFilename = TrimBackTo(strFilename, Path.DirectorySeparatorChar)
                     SyncFile(strFilename, strSourceFolder, strDestFolder, intFilesCopied, intErrors)
                 End If
             Next
@@ -415,8 +415,8 @@ Public Class Synchronizer
                     ' As with files, the full subfolder path is matched against ExcludedFolders.
                     ' An excluded folder is skipped whole, including everything beneath it.
                     If Not IsFolderExcluded(strSubFolder) Then
-                        strSubFolder = TrimBackTo(strSubFolder, "\")
-                        SyncFolder(strSourceFolder & "\" & strSubFolder, strDestFolder & "\" & strSubFolder, intFileCount, intFilesCopied, intErrors)
+                        strSubFolder = TrimBackTo(strSubFolder, Path.DirectorySeparatorChar)
+                        SyncFolder(strSourceFolder & Path.DirectorySeparatorChar & strSubFolder, strDestFolder & Path.DirectorySeparatorChar & strSubFolder, intFileCount, intFilesCopied, intErrors)
                     End If
                 Next
             End If
@@ -489,11 +489,11 @@ Public Class Synchronizer
         If Directory.Exists(strDestFolder) = False Then Directory.CreateDirectory(strDestFolder)
 
         For Each strFile In Directory.GetFiles(strSourceFolder)
-            ManualFileCopy(strFile, strDestFolder & "\" & TrimBackTo(strFile, "\"))
+            ManualFileCopy(strFile, strDestFolder & Path.DirectorySeparatorChar & TrimBackTo(strFile, Path.DirectorySeparatorChar))
         Next
         If blnRecursive Then
             For Each strSubFolder In Directory.GetDirectories(strSourceFolder)
-                ManualFolderCopy(strSubFolder, strDestFolder & "\" & TrimBackTo(strSubFolder, "\"), True)
+                ManualFolderCopy(strSubFolder, strDestFolder & Path.DirectorySeparatorChar & TrimBackTo(strSubFolder, Path.DirectorySeparatorChar), True)
             Next
         End If
     End Sub
@@ -502,8 +502,8 @@ Public Class Synchronizer
         Dim strSourceFilename As String
         Dim strDestFilename As String
 
-        strSourceFilename = strSourceFolder & "\" & strFilename
-        strDestFilename = strDestFolder & "\" & strFilename
+        strSourceFilename = strSourceFolder & Path.DirectorySeparatorChar & strFilename
+        strDestFilename = strDestFolder & Path.DirectorySeparatorChar & strFilename
 
         Try
             ' The event fires before the copy is attempted, so it is raised even when the copy
@@ -543,7 +543,7 @@ Public Class Synchronizer
     Private Sub DeleteFromDest(ByVal strFilename As String, ByVal strDestFolder As String, ByRef intErrors As Integer)
         Dim strDestFilename As String
 
-        strDestFilename = strDestFolder & "\" & strFilename
+        strDestFilename = strDestFolder & Path.DirectorySeparatorChar & strFilename
 
         Try
             RaiseEvent DeleteFile(strDestFolder, strFilename)
@@ -573,17 +573,17 @@ Public Class Synchronizer
         Dim strDestFileName As String
         Dim strDestSubFolder As String
 
-        strDestFileName = strDestFolder & "\" & strFoldername
+        strDestFileName = strDestFolder & Path.DirectorySeparatorChar & strFoldername
 
         Try
             RaiseEvent DeleteFolder(strDestFolder, strFoldername)
 
             'Delete all folders and files recursively
             For Each strDestSubFolder In Directory.GetDirectories(strDestFileName)
-                DeleteFolderFromDest(TrimBackTo(strDestSubFolder, "\"), strDestFileName, intErrors)
+                DeleteFolderFromDest(TrimBackTo(strDestSubFolder, Path.DirectorySeparatorChar), strDestFileName, intErrors)
             Next
             For Each strFilename As String In Directory.GetFiles(strDestFileName)
-                DeleteFromDest(TrimBackTo(strFilename, "\"), strDestFileName, intErrors)
+                DeleteFromDest(TrimBackTo(strFilename, Path.DirectorySeparatorChar), strDestFileName, intErrors)
             Next
 
             ' Directory.Delete without the recursive flag throws on a non-empty folder, so the
@@ -700,10 +700,10 @@ Public Class Synchronizer
             colDestFiles = New SortedDictionary(Of String, String)
 
             For Each strFilename In Directory.GetFiles(strSourceFolder)
-                colSourceFiles.Add(TrimBackTo(strFilename, "\"), strFilename)
+                colSourceFiles.Add(TrimBackTo(strFilename, Path.DirectorySeparatorChar), strFilename)
             Next
             For Each strFilename In Directory.GetFiles(strDestFolder)
-                colDestFiles.Add(TrimBackTo(strFilename, "\"), strFilename)
+                colDestFiles.Add(TrimBackTo(strFilename, Path.DirectorySeparatorChar), strFilename)
             Next
 
             ' Destination-only files are reported here, so the source loop below need not find
@@ -723,17 +723,17 @@ Public Class Synchronizer
                 colDestFolders = New SortedDictionary(Of String, String)
 
                 For Each strSubFolder In Directory.GetDirectories(strSourceFolder)
-                    colSourceFolders.Add(TrimBackTo(strSubFolder, "\"), strSubFolder)
+                    colSourceFolders.Add(TrimBackTo(strSubFolder, Path.DirectorySeparatorChar), strSubFolder)
                 Next
                 For Each strSubFolder In Directory.GetDirectories(strDestFolder)
-                    colDestFolders.Add(TrimBackTo(strSubFolder, "\"), strSubFolder)
+                    colDestFolders.Add(TrimBackTo(strSubFolder, Path.DirectorySeparatorChar), strSubFolder)
                 Next
 
                 For Each kvpFolders In colDestFolders
                     If colSourceFolders.ContainsKey(kvpFolders.Key) Then
                         colSourceFolders.Remove(kvpFolders.Key)
                     Else
-                        RaiseEvent DiffFould("Folder", strSourceFolder & "\" & kvpFolders.Key, strDestFolder & "\" & kvpFolders.Key, "", "NoSource")
+                        RaiseEvent DiffFould("Folder", strSourceFolder & Path.DirectorySeparatorChar & kvpFolders.Key, strDestFolder & Path.DirectorySeparatorChar & kvpFolders.Key, "", "NoSource")
                     End If
                 Next
             End If
@@ -743,8 +743,8 @@ Public Class Synchronizer
             '...Files...
             For Each strFilename In Directory.GetFiles(strSourceFolder)
                 If Not IsFileExcluded(strFilename) Then
-                    strFilename = TrimBackTo(strFilename, "\")
-                    Select Case GetFileDiff(strSourceFolder & "\" & strFilename, strDestFolder & "\" & strFilename)
+                    strFilename = TrimBackTo(strFilename, Path.DirectorySeparatorChar)
+                    Select Case GetFileDiff(strSourceFolder & Path.DirectorySeparatorChar & strFilename, strDestFolder & Path.DirectorySeparatorChar & strFilename)
                         ' The source file was just listed, so this arises only if it disappears
                         ' before the check.
                         Case Enums.OnlyDestExists
@@ -761,8 +761,8 @@ Public Class Synchronizer
             If mblnRecursive Then
                 For Each strSubFolder In Directory.GetDirectories(strSourceFolder)
                     If Not IsFolderExcluded(strSubFolder) Then
-                        strSubFolder = TrimBackTo(strSubFolder, "\")
-                        DiffFolder(strSourceFolder & "\" & strSubFolder, strDestFolder & "\" & strSubFolder)
+                        strSubFolder = TrimBackTo(strSubFolder, Path.DirectorySeparatorChar)
+                        DiffFolder(strSourceFolder & Path.DirectorySeparatorChar & strSubFolder, strDestFolder & Path.DirectorySeparatorChar & strSubFolder)
                     End If
                 Next
             End If
