@@ -802,6 +802,8 @@ Public Class Synchronizer
         Catch objException As Exception
             LogError(strSourceFile, strDestFile, "CRC check failed: " & objException.Message)
             Return False
+        Finally
+            If objFileStream IsNot Nothing Then objFileStream.Dispose()
         End Try
     End Function
 
