@@ -431,23 +431,22 @@ Public Class Synchronizer
     ''' propagate to the caller.
     ''' </summary>
     Public Shared Function CountFiles(ByVal strFolder As String, Optional ByVal blnRecursive As Boolean = True) As Integer
-        Dim objDirectoryInfo As IO.DirectoryInfo = New DirectoryInfo(strFolder)
-        Return CountFiles(objDirectoryInfo, blnRecursive)
+        Return CountFiles(New DirectoryInfo(strFolder), blnRecursive)
     End Function
 
     Private Shared Function CountFiles(ByVal objDirectoryInfo As IO.DirectoryInfo, ByVal blnRecursive As Boolean) As Integer
-        Dim lngFiles As Integer
+        Dim intFiles As Integer
 
-        lngFiles = objDirectoryInfo.GetFiles().Length
+        intFiles = objDirectoryInfo.GetFiles().Length
         If blnRecursive Then
             Dim objChildDir As DirectoryInfo
 
             For Each objChildDir In objDirectoryInfo.GetDirectories()
-                lngFiles += CountFiles(objChildDir, blnRecursive)
+                intFiles += CountFiles(objChildDir, blnRecursive)
             Next objChildDir
         End If
 
-        Return lngFiles
+        Return intFiles
     End Function
 
     ''' <summary>
