@@ -162,7 +162,6 @@ Public Class Synchronizer
     Public Sub LogError(ByVal strSourceFilename As String, ByVal strDestFilename As String, ByVal strErrorMsg As String)
         Dim objLogFile As StreamWriter
         Dim strErrorLine As String
-        Dim strErrorFile As String
         Dim objException As Exception
 
         ' An empty ErrorFile turns error logging off.
@@ -171,9 +170,8 @@ Public Class Synchronizer
         End If
 
         Try
-            strErrorFile = mstrErrorFile
             strErrorMsg = strErrorMsg.Trim()
-            If File.Exists(strErrorFile) = False Then 'Create a log file
+            If File.Exists(mstrErrorFile) = False Then 'Create a log file
                 strErrorLine = conErrorLogTextDelimeter & "Date/Time" & conErrorLogTextDelimeter
                 strErrorLine &= conErrorLogFieldDelimeter
                 strErrorLine &= conErrorLogTextDelimeter & "Source" & conErrorLogTextDelimeter
@@ -181,10 +179,10 @@ Public Class Synchronizer
                 strErrorLine &= conErrorLogTextDelimeter & "Destination" & conErrorLogTextDelimeter
                 strErrorLine &= conErrorLogFieldDelimeter
                 strErrorLine &= conErrorLogTextDelimeter & "Message" & conErrorLogTextDelimeter
-                objLogFile = File.CreateText(strErrorFile)
+                objLogFile = File.CreateText(mstrErrorFile)
                 objLogFile.WriteLine(strErrorLine)
             Else 'Append error to existing file
-                objLogFile = File.AppendText(strErrorFile)
+                objLogFile = File.AppendText(mstrErrorFile)
             End If
             'Write an error message (Date/Time, Source file, Destination file, Message)
             strErrorLine = Now().ToString() & conErrorLogFieldDelimeter
@@ -209,7 +207,6 @@ Public Class Synchronizer
     ''' </summary>
     Public Sub LogHistory(ByVal strAction As String)
         Dim objLogFile As StreamWriter
-        Dim strHistoryFile As String
         Dim objException As Exception
 
         If mstrHistoryFile.Length = 0 Then
@@ -217,11 +214,10 @@ Public Class Synchronizer
         End If
 
         Try
-            strHistoryFile = mstrHistoryFile
-            If File.Exists(strHistoryFile) = False Then 'Create a log file
-                objLogFile = File.CreateText(strHistoryFile)
+            If File.Exists(mstrHistoryFile) = False Then 'Create a log file
+                objLogFile = File.CreateText(mstrHistoryFile)
             Else 'Append to existing file
-                objLogFile = File.AppendText(strHistoryFile)
+                objLogFile = File.AppendText(mstrHistoryFile)
             End If
             'Write the action
             objLogFile.WriteLine(strAction)
