@@ -565,31 +565,31 @@ Public Class Synchronizer
     ''' failure separately.
     ''' </summary>
     Private Sub DeleteFolderFromDest(ByVal strFoldername As String, ByVal strDestFolder As String, ByRef intErrors As Integer)
-        Dim strDestFileName As String
+        Dim strDestFoldername As String
         Dim strDestSubFolder As String
 
-        strDestFileName = strDestFolder & Path.DirectorySeparatorChar & strFoldername
+        strDestFoldername = strDestFolder & Path.DirectorySeparatorChar & strFoldername
 
         Try
             RaiseEvent DeleteFolder(strDestFolder, strFoldername)
 
             'Delete all folders and files recursively
-            For Each strDestSubFolder In Directory.GetDirectories(strDestFileName)
-                DeleteFolderFromDest(TrimBackTo(strDestSubFolder, Path.DirectorySeparatorChar), strDestFileName, intErrors)
+            For Each strDestSubFolder In Directory.GetDirectories(strDestFoldername)
+                DeleteFolderFromDest(TrimBackTo(strDestSubFolder, Path.DirectorySeparatorChar), strDestFoldername, intErrors)
             Next
-            For Each strFilename As String In Directory.GetFiles(strDestFileName)
-                DeleteFromDest(TrimBackTo(strFilename, Path.DirectorySeparatorChar), strDestFileName, intErrors)
+            For Each strFilename As String In Directory.GetFiles(strDestFoldername)
+                DeleteFromDest(TrimBackTo(strFilename, Path.DirectorySeparatorChar), strDestFoldername, intErrors)
             Next
 
             ' Directory.Delete without the recursive flag throws on a non-empty folder, so the
             ' children are removed first. If any child fails, this delete throws too and the
             ' folder adds its own error.
-            Directory.Delete(strDestFileName)
-            LogHistory("Deleted """ & strDestFileName & """")
+            Directory.Delete(strDestFoldername)
+            LogHistory("Deleted """ & strDestFoldername & """")
 
         Catch objException As Exception
             'Log the error and be done with it
-            LogError("", strDestFileName, "Error deleting folder from destination: " & objException.Message)
+            LogError("", strDestFoldername, "Error deleting folder from destination: " & objException.Message)
             intErrors += 1
         End Try
     End Sub
