@@ -774,7 +774,7 @@ Public Class Synchronizer
         Dim intCrcSource As Integer
         Dim intCrcDest As Integer
         Dim objCrc32 As CRC32
-        Dim objFileStream As FileStream
+        Dim objFileStream As FileStream = Nothing
 
         Try
             objCrc32 = New CRC32
